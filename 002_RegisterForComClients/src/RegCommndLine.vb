@@ -14,7 +14,7 @@ Imports System.Runtime.InteropServices
 Public Class RegCommndLine
   Inherits RegEntery
 
-  Public Shared Function _Register(ByVal vType As System.Type, Optional ByVal Extenders As Extender() = Nothing) As Cer
+  Public Shared Function _Register(ByVal vType As System.Type, ByVal ParamArray Extenders As Extender()) As Cer
     Dim rComClient As New RegCommndLine
     ' Passing True keeps regasm and gacutil from running, so only extender keys are written.
     Return rComClient.Register(vType, Extenders, True) ' True is important

@@ -186,7 +186,7 @@ Public Class RegFile
  Public Function GetKey(ByVal eHKEY As HKEY, ByVal Path As String) As String
   Try
    If DebugInVisualStudio() Then Stop
-   Return "[" & eHKEY.ToString & Path & "]"
+   Return "[" & eHKEY.ToString & "\" & Path & "]"
   Catch ex As Exception
    If ErrMsg(ex) Then Stop
    Return ""

@@ -288,9 +288,9 @@ Public Module TypeProperties
             End If
 
             ' Removes a trailing run of \Bin, \Debug or \Release folders, in any order and case,
-            ' plus one trailing backslash, then adds one back. For example, "C:\Proj\bin\Debug\"
-            ' becomes "C:\Proj\".
-            Return Regex.Replace(sAssemblyLocation, "((\\Bin|\\Debug|\\Release)+\\?)$", "", Text.RegularExpressions.RegexOptions.IgnoreCase) & "\"
+            ' plus one trailing backslash, then adds the system's folder separator. On Windows,
+            ' "C:\Proj\bin\Debug\" becomes "C:\Proj\".
+            Return Regex.Replace(sAssemblyLocation, "((\\Bin|\\Debug|\\Release)+\\?)$", "", Text.RegularExpressions.RegexOptions.IgnoreCase) & IO.Path.DirectorySeparatorChar
 
         Catch objException As Exception
             If ErrMsg(objException) Then Stop

@@ -5,6 +5,9 @@ Module Module1
     Public Sub main()
         Try
             Dim n As New NumberToArabicWords
+            For Each sNumber As String In Environment.GetCommandLineArgs.Skip(1)
+                Console.WriteLine(n.ToWords(CLng(sNumber)))
+            Next
             If _ErrMsg.DebugInVisualStudio() Then Stop
         Catch ex As Exception
             If _ErrMsg.ErrMsg(ex) Then Stop

@@ -32,7 +32,7 @@ Public MustInherit Class VBAAddinBase
     <System.Runtime.InteropServices.ComRegisterFunction()> _
         Private Shared Sub Register(ByVal t As Type)
         ' Registers this type for the VBA editor host rather than other Office hosts.
-        Call RegCommndLine._Register(t, RegisterForComClients.Extender.VBA)
+        Call RegCommndLine._Register(t, RegisterForComClients.Extender.VBAAddin)
     End Sub
 
     ''' <summary>
@@ -79,6 +79,26 @@ Public MustInherit Class VBAAddinBase
             Return MyBase.CommandsContainer
         End Get
     End Property
+
+    ''' <summary>
+    ''' Gives the command its button in the Add-Ins bar, or under its parent popup, wired to OnClick.
+    ''' </summary>
+    Protected Overrides Sub AddCommand(ByVal AddinCommand As CommandInfo)
+        With DirectCast(AddinCommand, VBACommandInfo)
+            If .Perrent Is Nothing Then .CommandsCollection = CommandsCollection
+            .Control = .CommandsCollection.Add(.ControlType)
+            .Control.Caption = .ButtonText
+            .Control.Visible = True
+            .Control.Enabled = True
+            If TypeOf .Control Is Microsoft.Office.Core.CommandBarButton Then
+                AddHandler DirectCast(.Control, Microsoft.Office.Core.CommandBarButton).Click, AddressOf OnClick
+            End If
+        End With
+    End Sub
+
+    Protected Overrides Sub Delete(ByVal AddinCommand As CommandInfo)
+        DirectCast(AddinCommand, VBACommandInfo).Control.Delete()
+    End Sub
 
     ''' <summary>
     ''' Operates the click event of Vba. Do not remove this event even if it is empty

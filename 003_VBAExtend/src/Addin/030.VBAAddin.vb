@@ -22,9 +22,7 @@ Namespace Addin
 
         Protected Overrides Sub OnConnection(ByVal vApplication As Object, ByVal ConnectMode As Extensibility.ext_ConnectMode, ByVal addInInst As Object, ByRef custom As System.Array)
             Try
-                ' Guards against a second connection running the base setup twice.
-                If Connected Then Exit Sub
-                Connected = True
+                ' The base guards against a second connection.
                 MyBase.OnConnection(vApplication, ConnectMode, addInInst, custom)
             Catch ex As Exception
                 If _ErrMsg.ErrMsg(ex) Then System.Diagnostics.Debugger.Break()
@@ -33,7 +31,7 @@ Namespace Addin
 
         Protected Overrides Iterator Function Commands() As System.Collections.Generic.IEnumerable(Of CommandInfo)
             ' The command runs AddErrorHandler with its defaults, i.e. on the active code pane.
-            Yield New CommandInfo("IDM_ADD_ERRORHANDLER", "Add error handler", AddressOf AddErrorHandler)
+            Yield New VBACommandInfo(AddressOf AddErrorHandler, "Add error handler")
         End Function
 
         Function ApplicationName() As String
@@ -131,7 +129,7 @@ Namespace Addin
         Private Function AddErrorHandlerToProcedure(ByVal sCodeModuleName As String, ByVal ProcedureText As String) As String
             Try
 
-                Dim ErrorHandlerLabelMatch As Match = Regex.Match(ProcedureText, "^\d*:?\s*On\sError\sGoTo\s(?<EH>\w+)")
+                Dim ErrorHandlerLabelMatch As Match = Regex.Match(ProcedureText, "^\d*:?\s*On\sError\sGoTo\s(?<EH>\w+)", RegexOptions.Multiline)
 
                 If ErrorHandlerLabelMatch IsNot Nothing _
                    AndAlso ErrorHandlerLabelMatch.Success _
@@ -456,7 +454,7 @@ Namespace Addin
 
 
                 NewCodes = ""
-                If ProcedureMatch.Groups("Pre") IsNot Nothing AndAlso Not String.IsNullOrEmpty(ProcedureMatch.Groups("Pre").Value) Then NewCodes = ProcedureMatch.Groups("Pre").Value & vbCrLf
+                If ProcedureMatch.Groups("Pre") IsNot Nothing AndAlso Not String.IsNullOrEmpty(ProcedureMatch.Groups("Pre").Value) Then NewCodes = ProcedureMatch.Groups("Pre").Value
 
                 ' Each rebuilt procedure ends with CRLF, so the joined module keeps procedures on
                 ' separate lines.

@@ -2,7 +2,8 @@
 '   OfficeHost.exe "Microsoft Access" Module1.bas
 ' It opens the module file as the VBA project's active module, creates the add-in by its ProgId,
 ' connects it, prints its ribbon XML, clicks "Add error handler" in the VBA editor's Add-Ins bar,
-' writes the module back to its file and disconnects.
+' writes the module back to its file, runs the add-in's module imports as a macro would and
+' disconnects.
 Imports Microsoft.Office.Core
 
 Module Host
@@ -25,6 +26,12 @@ Module Host
             Button.Execute()
         Next
         IO.File.WriteAllText(Args(1), Code.Lines(1, Code.CountOfLines))
+        ' A macro asks the add-in for its helper modules twice; each is imported once.
+        For Each Run As Integer In {1, 2}
+            Addin.VBAAddin.InsertMWC()
+            Addin.VBAAddin.InsertDBFunctions()
+        Next
+        Console.WriteLine("Components: " & String.Join(", ", Project.VBComponents.Select(Function(c) c.Name)))
 
         CType(Addin, Extensibility.IDTExtensibility2).OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, Nothing)
         Console.WriteLine("Add-Ins bar after disconnecting: " & Bar.Controls.Count & " controls")

@@ -1,0 +1,1 @@
+CREATE TABLE Setting (Section TEXT, Key TEXT, Value TEXT);

@@ -63,6 +63,10 @@ Public MustInherit Class CommonAddin
 
   Protected Overridable Property CommandsContainer As Object
 
+  ' Runs on connection before the commands are added; derived classes find the host's menu here.
+  Protected Overridable Sub InitializeAddin()
+  End Sub
+
   Protected Overridable Sub OnConnection(ByVal vApplication As Object, ByVal ConnectMode As EP, _
                                          ByVal addInInst As Object, ByRef custom As System.Array) _
                         Implements Extensibility.IDTExtensibility2.OnConnection

@@ -1,6 +1,7 @@
 Option Compare Text
 Public Class VSAddin
   Inherits VSAddinBase
+  Public Const AddTryCatchCommandName As String = "AddTryCatch"
   Protected Property _Application() As EnvDTE80.DTE2
     Get
       Try
@@ -225,8 +226,8 @@ Public Class VSAddin
 
   Protected Overrides Iterator Function Commands() As IEnumerable(Of CommandInfo)
     'Another option would have been to make an abstract function such as _CommandsInfo that would need to be overridden in the derived class
-    Yield New CommandInfo(Me._Application, Me._AddIn, AddTryCatchCommandName, _
-        "Add Try Catch", "Add Try Catch Blocks to code", True, 0, System.Windows.Forms.Shortcut.Alt1)
+    Yield New VSCommandInfo(AddressOf AddTryCatchToActiveDocument, AddTryCatchCommandName, _
+        "Add Try Catch", "Add Try Catch Blocks to code")
   End Function
   Public Overrides Function IsSuported(ByVal commandName As String) As Boolean
     On Error Resume Next

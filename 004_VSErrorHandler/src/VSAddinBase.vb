@@ -18,7 +18,7 @@ Public MustInherit Class VSAddinBase
     <ComRegisterFunction()> _
     Private Shared Sub Register(ByVal t As Type)
         Try
-            RegCommndLine._Register(t, Extender.Command)
+            RegCommndLine._Register(t, Extender.VSAddin)
         Catch ex As Exception
             ' When the reporter returns True, Stop breaks into an attached debugger.
             If _ErrMsg.ErrMsg(ex) Then Stop

@@ -20,6 +20,7 @@ End Class
 <ComVisible(False)> Public Class HiddenClass
 End Class
 
+<Collection("Registry")>
 Public Class RegistrationTests
   Const Guid As String = "{5A3C0A11-0000-4000-8000-0000000000A1}"
   Const ExcelKey As String = "Software\Microsoft\Office\Excel\Addins\RegTests.SampleAddin"

@@ -24,6 +24,17 @@ Public Class LibraryTests
   End Sub
 
   <Fact>
+  Public Sub LongerTextIsTallerAtTheSameWidth()
+    Dim Text As New VBAText
+    Using Font As New Drawing.Font("Arial", 10)
+      Dim One As Integer = Text.GetTextHeight("short", Font, 200)
+      Assert.True(One > 0)
+      Assert.True(Text.GetTextHeight(String.Join(" ", Enumerable.Repeat("many words", 30)), Font, 200) > One)
+      Assert.Equal(One, Text.GetTextHeight("short", Font, 200, False))
+    End Using
+  End Sub
+
+  <Fact>
   Public Sub ClipboardTextRoundTrips()
     Dim Board As New VBAClipboard
     Board.SetText("hello")

@@ -88,8 +88,6 @@ Public MustInherit Class VBAAddinBase
             If .Perrent Is Nothing Then .CommandsCollection = CommandsCollection
             .Control = .CommandsCollection.Add(.ControlType)
             .Control.Caption = .ButtonText
-            .Control.Visible = True
-            .Control.Enabled = True
             If TypeOf .Control Is Microsoft.Office.Core.CommandBarButton Then
                 AddHandler DirectCast(.Control, Microsoft.Office.Core.CommandBarButton).Click, AddressOf OnClick
             End If

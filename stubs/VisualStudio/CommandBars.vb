@@ -58,10 +58,8 @@ End Class
 
 Public Class Bar
     Public ReadOnly Items As New List(Of Control)
-    Public ReadOnly Property Name As String
 
     Public Sub New(ByVal BarName As String)
-        Name = BarName
         If BarName = "MenuBar" Then Items.Add(New Control("Tools", New Bar("Tools")))
     End Sub
 

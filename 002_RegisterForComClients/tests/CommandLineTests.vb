@@ -40,18 +40,26 @@ Public Class CommandLineTests
     AssertRegistered(False)
   End Sub
 
+  <Runtime.InteropServices.DllImport("user32.dll")>
+  Private Shared Function FindWindow(ByVal ClassName As String, ByVal Title As IntPtr) As IntPtr
+  End Function
+
   ''' <summary>
   ''' Main with an installer's or an uninstaller's window open, a window of that class made by xmessage.
   ''' </summary>
   Private Shared Function RunMain(ByVal WindowClass As String) As String
     Using Window As Process = Process.Start("xmessage", "-name " & WindowClass & " Setup")
-      Threading.Thread.Sleep(1000)
+      For Wait As Integer = 1 To 100
+        If FindWindow(WindowClass, IntPtr.Zero) <> IntPtr.Zero Then Exit For
+        Threading.Thread.Sleep(100)
+      Next
       Dim Start As New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RegisterForComClients.exe") & """") With {
         .UseShellExecute = False, .RedirectStandardOutput = True}
       Start.EnvironmentVariables("MONO_IOMAP") = "all"
       Using Main As Process = Process.Start(Start)
+        ' Were the window missed, Main would wait in its file dialog.
+        If Not Main.WaitForExit(60000) Then Main.Kill()
         RunMain = Main.StandardOutput.ReadToEnd
-        Main.WaitForExit()
       End Using
       Window.Kill()
     End Using

@@ -8,7 +8,7 @@ Public Class CommandList
     Public Function AddNamedCommand2(ByVal AddInInstance As Object, ByVal Name As String, ByVal ButtonText As String, ByVal Tooltip As String,
                                      ByVal MSOButton As Boolean, ByVal Bitmap As Object, ByRef ContextUIGUIDs As Object(),
                                      ByVal vsCommandStatusValue As Integer, ByVal CommandStyleFlags As Integer, ByVal ControlType As Object) As Command
-        Dim Added As New Command(Me, Name, ButtonText)
+        Dim Added As New Command(Me, ButtonText)
         Items.Add(Added)
         Return Added
     End Function
@@ -17,13 +17,11 @@ End Class
 Public Class Command
     Private ReadOnly m_List As CommandList
     Private ReadOnly m_Controls As New List(Of Tuple(Of Bar, Control))
-    Public ReadOnly Property Name As String
-    Public ReadOnly Property ButtonText As String
+    Private ReadOnly m_ButtonText As String
 
-    Friend Sub New(ByVal List As CommandList, ByVal CommandName As String, ByVal Text As String)
+    Friend Sub New(ByVal List As CommandList, ByVal Text As String)
         m_List = List
-        Name = CommandName
-        ButtonText = Text
+        m_ButtonText = Text
     End Sub
 
     ''' <summary>
@@ -31,7 +29,7 @@ Public Class Command
     ''' </summary>
     Public Function AddControl(ByVal Owner As Object, Optional ByVal Position As Integer = 1) As Object
         Dim OwnerBar As Bar = CType(StandIn.TargetOf(Owner), Bar)
-        Dim Button As New Control(ButtonText)
+        Dim Button As New Control(m_ButtonText)
         OwnerBar.Items.Insert(Math.Min(Position - 1, OwnerBar.Items.Count), Button)
         m_Controls.Add(Tuple.Create(OwnerBar, Button))
         Return StandIn.Wrap(Of CommandBarControl)(Button)

@@ -53,7 +53,7 @@ Module Regasm
     ''' <summary>
     ''' An option such as /u or /tlb:file, not a Unix path.
     ''' </summary>
-    Friend Function IsOption(ByVal Arg As String) As Boolean
+    Private Function IsOption(ByVal Arg As String) As Boolean
         Return Regex.IsMatch(Arg, "^/\w+(:|$)")
     End Function
 

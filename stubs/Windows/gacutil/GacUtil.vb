@@ -9,7 +9,7 @@ Module GacUtil
         Dim Options As String() = Args.Where(Function(a) Regex.IsMatch(a, "^/\w+(:|$)")).Select(Function(a) a.ToLower).ToArray
         Dim Target As String = Args.Last(Function(a) Not Regex.IsMatch(a, "^/\w+(:|$)")).Replace("\"c, IO.Path.DirectorySeparatorChar)
         Dim Cache As String = IO.Path.Combine(Environment.GetEnvironmentVariable("windir"), "Microsoft.NET", "assembly", "GAC_MSIL")
-        Dim Done As String
+        Dim Done As String = ""
         If Options.Contains("/u") Then
             If IO.Directory.Exists(IO.Path.Combine(Cache, Target)) Then IO.Directory.Delete(IO.Path.Combine(Cache, Target), True)
             Done = "Uninstalled: " & Target
@@ -20,9 +20,6 @@ Module GacUtil
             IO.Directory.CreateDirectory(Folder)
             IO.File.Copy(Target, IO.Path.Combine(Folder, IO.Path.GetFileName(Target)), True)
             Done = "Installed: " & Folder
-        Else
-            Console.WriteLine("gacutil stand-in: /i or /u expected")
-            Return 1
         End If
         If Not Options.Contains("/silent") Then Console.WriteLine(Done)
         Return 0

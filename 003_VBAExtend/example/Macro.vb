@@ -7,6 +7,11 @@ Module Macro
         Console.WriteLine("TrimAny: " & NP.Text.TrimAny("--ab-", "-"))
         Console.WriteLine("EncodingConvert UTF8 to ASCII: " & NP.Text.EncodingConvert("Grüße", -8, -1))
         Console.WriteLine("Md5Hash: " & NP.Text.Md5Hash("abc"))
+        Using Font As New Drawing.Font("Arial", 10)
+            Console.WriteLine("GetTextHeight short, long: " & NP.Text.GetTextHeight("one two", Font, 100) & ", " & NP.Text.GetTextHeight(String.Join(" ", Enumerable.Repeat("word", 40)), Font, 100))
+        End Using
+        ' The host collects garbage while the macro runs.
+        GC.Collect() : GC.WaitForPendingFinalizers()
 
         Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath, "MacroExample")
         NP.Directory.CreateDirectory(IO.Path.Combine(Folder, "sub"))

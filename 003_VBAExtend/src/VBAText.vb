@@ -164,6 +164,7 @@ Public Class VBAText
                 sText & vbNullChar, -1, _
                 xTextBox, _
                 nHeight)
+            grs.ReleaseHdc()
 
             ' 結果との差
             Return xTextBox.Bottom - xTextBox.Top

@@ -35,6 +35,19 @@ Public Class LibraryTests
   End Sub
 
   <Fact>
+  Public Sub TheMacroExampleRunsToItsEndThroughACollection()
+    IO.Directory.CreateDirectory("C:/Temp")
+    Dim Start As New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MacroExample.exe") & """") With {
+      .UseShellExecute = False, .RedirectStandardOutput = True}
+    Using p As Process = Process.Start(Start)
+      Dim Output As String = p.StandardOutput.ReadToEnd
+      p.WaitForExit()
+      Assert.Equal(0, p.ExitCode)
+      Assert.Contains("Directory.Exists after Delete: False", Output)
+    End Using
+  End Sub
+
+  <Fact>
   Public Sub ClipboardTextRoundTrips()
     Dim Board As New VBAClipboard
     Board.SetText("hello")

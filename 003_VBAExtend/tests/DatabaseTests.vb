@@ -36,6 +36,8 @@ Public Class DatabaseTests
     Assert.Equal(8, Data.NextValueOfFiendInTable("Orders", "ID", "Customer = 'B'"))
     Assert.Equal("ID" & vbCrLf & "Customer", Data.ListFields("Orders"))
     Assert.Equal("A", Data.OpenRecordset("SELECT Customer FROM Orders WHERE ID = 41").Fields(0).Value)
+    Assert.Equal("OrderID", Data.ListFields("BigOrders"))
+    Assert.Equal(41L, Data.OpenRecordset("BigOrders").Fields("OrderID").Value)
   End Sub
 
   <Fact>

@@ -21,9 +21,11 @@ Public Class Database
     End Sub
 
     ''' <summary>
-    ''' A table's name opens that table for editing; any other source is a query.
+    ''' A table's name opens that table for editing, a saved query's name opens its rows; any other
+    ''' source is SQL.
     ''' </summary>
     Public Function OpenRecordset(ByVal Source As String, Optional ByVal Type As Integer = 2) As Recordset
+        If Names("view").Contains(Source, StringComparer.OrdinalIgnoreCase) Then Source = "SELECT * FROM [" & Source & "]"
         Return New Recordset(Me, Source, Names("table").Contains(Source, StringComparer.OrdinalIgnoreCase))
     End Function
 

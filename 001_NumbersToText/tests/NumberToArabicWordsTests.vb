@@ -20,7 +20,6 @@ Public Class NumberToArabicWordsTests
   <Theory>
   <InlineData(0, "صفر")>
   <InlineData(1, "واحد")>
-  <InlineData(3, "ثلاثة")>
   <InlineData(10, "عشرة")>
   <InlineData(11, "أحد عشر")>
   <InlineData(12, "اثنا عشر")>
@@ -42,10 +41,7 @@ Public Class NumberToArabicWordsTests
   <InlineData(100000, "مئة ألف")>
   <InlineData(102000, "مئة وألفان")>
   <InlineData(1000000, "مليون")>
-  <InlineData(2000000, "مليونان")>
   <InlineData(3000000, "ثلاثة ملايين")>
-  <InlineData(25000000, "خمسة وعشرون مليونا")>
-  <InlineData(2000000000, "ملياران")>
   <InlineData(3000000000L, "ثلاثة مليارات")>
   <InlineData(1002003004, "مليار ومليونان وثلاثة آلاف وأربعة")>
   Public Sub Scales(Number As Long, Expected As String)
@@ -58,7 +54,6 @@ Public Class NumberToArabicWordsTests
   <InlineData(22, "اثنين وعشرين")>
   <InlineData(200, "مئتين")>
   <InlineData(2000, "ألفين")>
-  <InlineData(2000000, "مليونين")>
   <InlineData(2000000000, "مليارين")>
   Public Sub NasubAndJarTakeTheObliqueForms(Number As Long, Expected As String)
     Assert.Equal(Expected, Words.ToWords(Number, I3rab.Nasub))

@@ -65,13 +65,12 @@ Public Class RegCommndLine
       ' can load it outside the global cache.
       tmp = RegasmFullPath() & " /nologo /silent """ & AssemblyFullFileName & """ /tlb:""" & tlbFile & """ /codebase"
       Dim ifSuccess As Cer = Cer.Success
-      ' The status reflects only TestAdmin after each run, because the tool's exit code is not
-      ' read.
+      ' A tool that exits with an error code, or TestAdmin, turns the status into MayFail.
       ShellAsAdmin(ifSuccess, tmp)
 
-      ' Uninstalling by simple name before the forced install replaces any cached copy. Each Shell
-      ' call waits, so the steps run in order.
-      tmp = GACUtilPath() & " /nologo /silent /u " & name
+      ' Uninstalling by simple name before the forced install replaces any cached copy. Each
+      ' ShellAsAdmin call waits, so the steps run in order.
+      tmp = GACUtilPath() & " /nologo /silent /u """ & name & """"
       ShellAsAdmin(ifSuccess, tmp)
 
       tmp = GACUtilPath() & " /nologo /silent /f /i """ & AssemblyFullFileName & """"
@@ -206,7 +205,12 @@ Public Class RegCommndLine
 
   Private Sub ShellAsAdmin(ByRef StoredValue As Cer, ByVal cmd As String)
     Try
-      Shell(cmd, AppWinStyle.NormalFocus, True)
+      ' The quoted tool path comes first and its arguments follow it.
+      Dim PathEnd As Integer = cmd.IndexOf(Chr(34), 1)
+      Using Tool As Process = Process.Start(New ProcessStartInfo(cmd.Substring(1, PathEnd - 1), cmd.Substring(PathEnd + 1)) With {.UseShellExecute = False})
+        Tool.WaitForExit()
+        If Tool.ExitCode <> 0 Then MAdmin.TestSuccess(StoredValue, Cer.MayFail)
+      End Using
       MAdmin.TestSuccess(StoredValue, MAdmin.TestAdmin())
     Catch ex As Exception
       If ErrMsg(ex) Then Stop

@@ -41,17 +41,21 @@ Public Class RegEntery
 
       ' Extenders are matched in this order: custom tool, Office or VB6 add-in, ActiveX control,
       ' Visual Studio add-in. Anything else writes nothing.
-      For Each extText As Extender In Extenders
+      For Each extText As Extender In If(Extenders, New Extender() {})
         '
         ' may be we can handle any of them
         '
         If Array.IndexOf(CustomTools, extText) >= 0 Then
           ' To handle the CustomTool function of Visual Studio
           Dim regKey As Microsoft.Win32.RegistryKey = CustomToolKey(CustomToolsGuids(extText), vType.FullName)
-          regKey.SetValue("", vType.FullName)
-          regKey.SetValue("CLSID", vType.GUID().ToString("B"))
-          regKey.SetValue("GeneratesDesignTimeSource", 1)
-          regKey.Close()
+          If regKey IsNot Nothing Then
+            regKey.SetValue("", vType.FullName)
+            regKey.SetValue("CLSID", vType.GUID().ToString("B"))
+            regKey.SetValue("GeneratesDesignTimeSource", 1)
+            regKey.Close()
+          Else
+            TestSuccess(regSuccess, Cer.MayFail)
+          End If
         ElseIf Array.IndexOf(RegHelper.OfficeAndVB6Addins, extText) >= 0 Then
           TestSuccess(regSuccess, RegisterAddin(vType, extText))
         ElseIf extText = Extender.ActiveXControl Then
@@ -80,11 +84,13 @@ Public Class RegEntery
       '
       strPath = _RegistrationServices.GetProgIdForType(vType)
       ' GetSubKey returns Nothing when a key cannot be created even with an access rule. Each step
-      ' below is then skipped on its own and does not change the returned status.
+      ' below is then skipped on its own and the returned status becomes MayFail.
       Dim rKey As Microsoft.Win32.RegistryKey = GetSubKey(HKEY.HKEY_CLASSES_ROOT, strPath)
       If rKey IsNot Nothing Then
         rKey.SetValue("", _RegistrationServices.GetProgIdForType(vType))
         rKey.Close()
+      Else
+        TestSuccess(regSuccess, Cer.MayFail)
       End If
       ' Example: ProgId "A.B" gives HKCR\A.B\CLSID, whose default value is the class GUID, so the
       ' ProgId leads to the class.
@@ -93,6 +99,8 @@ Public Class RegEntery
       If rKey IsNot Nothing Then
         rKey.SetValue("", TypeProperties.ClassGuid(vType))
         rKey.Close()
+      Else
+        TestSuccess(regSuccess, Cer.MayFail)
       End If
       ' CLSID\{guid} holds the ProgId as its default value, so the lookup also works from class to
       ' ProgId.
@@ -101,6 +109,8 @@ Public Class RegEntery
       If rKey IsNot Nothing Then
         rKey.SetValue("", _RegistrationServices.GetProgIdForType(vType))
         rKey.Close()
+      Else
+        TestSuccess(regSuccess, Cer.MayFail)
       End If
       strPath &= "\InprocServer32"
       rKey = GetSubKey(HKEY.HKEY_CLASSES_ROOT, strPath)
@@ -110,26 +120,32 @@ Public Class RegEntery
         ' cache.
         rKey.SetValue("", "mscoree.dll")
         rKey.SetValue("ThreadingModel", "Both")
-        rKey.SetValue("Class", _RegistrationServices.GetProgIdForType(vType))
+        rKey.SetValue("Class", vType.FullName)
         rKey.SetValue("Assembly", vType.Assembly.FullName)
         rKey.SetValue("RuntimeVersion", vType.Assembly.ImageRuntimeVersion)
         rKey.SetValue("CodeBase", vType.Assembly.CodeBase)
         rKey.Close()
+      Else
+        TestSuccess(regSuccess, Cer.MayFail)
       End If
       strPath &= "\" & vType.Assembly.GetName.Version.ToString
       rKey = GetSubKey(HKEY.HKEY_CLASSES_ROOT, strPath)
       If rKey IsNot Nothing Then
-        rKey.SetValue("Class", _RegistrationServices.GetProgIdForType(vType))
+        rKey.SetValue("Class", vType.FullName)
         rKey.SetValue("Assembly", vType.Assembly.FullName)
         rKey.SetValue("RuntimeVersion", vType.Assembly.ImageRuntimeVersion)
         rKey.SetValue("CodeBase", vType.Assembly.CodeBase)
         rKey.Close()
+      Else
+        TestSuccess(regSuccess, Cer.MayFail)
       End If
-      strPath = vType.FullName & "\CLSID\" & TypeProperties.ClassGuid(vType) & "\ProgId"
+      strPath = "CLSID\" & TypeProperties.ClassGuid(vType) & "\ProgId"
       rKey = GetSubKey(HKEY.HKEY_CLASSES_ROOT, strPath)
       If rKey IsNot Nothing Then
         rKey.SetValue("", _RegistrationServices.GetProgIdForType(vType))
         rKey.Close()
+      Else
+        TestSuccess(regSuccess, Cer.MayFail)
       End If
       Return regSuccess
     Catch ex As Exception
@@ -213,6 +229,7 @@ Public Class RegEntery
             ' Opening first avoids the exception DeleteSubKeyTree raises for a missing key.
             Dim rKey As Microsoft.Win32.RegistryKey = mainKey.OpenSubKey(Path)
             If rKey Is Nothing Then Return
+            rKey.Close()
             mainKey.DeleteSubKeyTree(Path)
         Catch ex As Exception
             If ErrMsg(ex) Then Stop

@@ -60,15 +60,15 @@ Public Class RegFile
    Dim ClassName As String = _RegistrationServices.GetProgIdForType(vType)
    Key = GetKey(RootKey, ClassName)
    ' In a .reg script a leading "-" inside the brackets deletes the key and all its subkeys.
-   Data &= "-" & Key & TowLine
+   Data &= Key.Insert(1, "-") & TowLine
 
    Key = ActiveXControlKey(vType)
-   Data &= "-" & Key & TowLine
+   Data &= Key.Insert(1, "-") & TowLine
 
    ' Removal keys are written for every language GUID, whichever extenders were registered.
    For Each LanguageGuid As String In CustomToolsGuids.Values
     Key = CustomToolKey(LanguageGuid, vType.FullName)
-    Data &= "-" & Key & TowLine
+    Data &= Key.Insert(1, "-") & TowLine
    Next
 
    Dim Enums = [System].Enum.GetValues(GetType(Extender))
@@ -77,7 +77,7 @@ Public Class RegFile
     ' changes what is removed.
     If [System].Enum.GetName(GetType(Extender), Extender).Contains("Addin") Then
      Key = AddinKey(vType, Extender)
-     Data &= "-" & Key & TowLine
+     Data &= Key.Insert(1, "-") & TowLine
     End If
    Next
 
@@ -95,9 +95,9 @@ Public Class RegFile
   Try
    Dim Replacer As New FastReplacer("{", "}")
    Dim CustomToolsData, Registry As String
-   CustomToolsData = My.Resources.RegType & TowLine
-   ' Extenders must be supplied; Nothing fails in this loop and the call returns Cer.MayFail.
-   For Each Extender As Extender In Extenders
+   ' With ExtendersOnly, the class entries are left out and only extender entries are written.
+   CustomToolsData = If(ExtendersOnly, "", My.Resources.RegType & TowLine)
+   For Each Extender As Extender In If(Extenders, New Extender() {})
     If Array.IndexOf(Of Extender)(CustomTools, Extender) >= 0 Then
      ' {LanguageGuid} is filled here because the replacer below does not handle it.
      CustomToolsData &= My.Resources.CustomTool.Replace("{LanguageGuid}", CustomToolsGuids(Extender)) & TowLine
@@ -111,12 +111,13 @@ Public Class RegFile
      Stop
     End If
    Next
-   ' Read before appending to decide whether the script still needs its header.
+   ' Read before appending; AppendWindowsRegistryData puts the header into an empty script.
    Registry = GetWindowsRegistryData()
 
    With Replacer
     .Append(CustomToolsData)
     .Replace("{ProgId}", _RegistrationServices.GetProgIdForType(vType))
+    .Replace("{FullClassName}", vType.FullName)
     .Replace("{Guid}", TypeProperties.ClassGuid(vType))
     .Replace("{AssemblyFullName}", TypeProperties.AssemblyFileName(vType))
     .Replace("{Version}", vType.Assembly.GetName.Version.ToString)
@@ -125,7 +126,7 @@ Public Class RegFile
     .Replace("{DisplayName}", TypeProperties.DisplayName(vType))
     .Replace("{Description}", TypeProperties.Description(vType))
     If String.IsNullOrEmpty(Registry) Then
-     Registry = RegistryEditorFileHeader & vbCrLf & vbCrLf
+     Registry = ""
      Registry &= .ToString & vbCrLf & vbCrLf
      AppendWindowsRegistryData(Registry)
     Else
@@ -139,6 +140,7 @@ Public Class RegFile
    With Replacer
     .Append(My.Resources.RegType)
     .Replace("{ProgId}", _RegistrationServices.GetProgIdForType(vType))
+    .Replace("{FullClassName}", vType.FullName)
     .Replace("{Guid}", TypeProperties.ClassGuid(vType))
     .Replace("{AssemblyFullName}", TypeProperties.AssemblyFileName(vType))
     .Replace("{Version}", vType.Assembly.GetName.Version.ToString)
@@ -168,6 +170,7 @@ Public Class RegFile
    IO.File.AppendAllText(RegistryEditorFile, vbCrLf & vbCrLf & Value)
   Catch ex As Exception
    If ErrMsg(ex) Then Stop
+   Throw
   End Try
  End Sub
 

@@ -99,12 +99,13 @@ Public Module _ErrMsg
                         Kill(m_sLastFile)
                     End If
                 End If
-                ' Append creates the file again after Kill, so the previous file gets a date stamp
-                ' even when it was just deleted.
-                FileOpen(nHandle, m_sLastFile, OpenMode.Append, OpenAccess.Write)
-                Print(nHandle, "" & vbNewLine & vbNewLine & "Date: " & Now.ToString("yyyy/MM/dd HH:mm:ss") & vbNewLine)
+                ' The previous file gets a date stamp unless it was just deleted.
+                If IO.File.Exists(m_sLastFile) Then
+                    FileOpen(nHandle, m_sLastFile, OpenMode.Append, OpenAccess.Write)
+                    Print(nHandle, "" & vbNewLine & vbNewLine & "Date: " & Now.ToString("yyyy/MM/dd HH:mm:ss") & vbNewLine)
 
-                FileClose(nHandle)
+                    FileClose(nHandle)
+                End If
                 m_sLastFile = t
             End If
 
@@ -127,7 +128,10 @@ Public Module _ErrMsg
                 MsgBox(sMsg)
             End If
         Catch ex As Exception
-            ' Any failure while logging is swallowed, so ErrMsg never raises to its caller.
+            ' Any failure while logging is swallowed, so ErrMsg never raises to its caller. The
+            ' file is closed, and the message is forgotten so that a later call logs it again.
+            LastErrors.Remove(sMsg)
+            FileClose(nHandle)
             If DebugInVisualStudio() Then
                 Stop
             End If

@@ -38,6 +38,7 @@ Public Class CommandLineTests
     Assert.True(IO.File.Exists(IO.Path.Combine(Cached, "v4.0_1.0.0.0__", "RegisterForComClients.Tests.dll")))
     r.UnRegister(TestDll)
     AssertRegistered(False)
+    Assert.Equal(Cer.MayFail, r.Register(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Missing.dll")))
   End Sub
 
   <Runtime.InteropServices.DllImport("user32.dll")>

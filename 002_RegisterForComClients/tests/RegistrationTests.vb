@@ -35,7 +35,7 @@ Public Class RegistrationTests
     End Using
     Using k = Registry.ClassesRoot.OpenSubKey("CLSID\" & Guid & "\InprocServer32")
       Assert.Equal("mscoree.dll", k.GetValue(""))
-      Assert.Equal("RegTests.SampleAddin", k.GetValue("Class"))
+      Assert.Equal(GetType(SampleAddin).FullName, k.GetValue("Class"))
       Assert.Equal(GetType(SampleAddin).Assembly.FullName, k.GetValue("Assembly"))
     End Using
     Assert.NotNull(Registry.ClassesRoot.OpenSubKey("CLSID\" & Guid & "\InprocServer32\" & GetType(SampleAddin).Assembly.GetName.Version.ToString))
@@ -56,6 +56,10 @@ Public Class RegistrationTests
     Assert.Null(Registry.ClassesRoot.OpenSubKey("RegTests.SampleAddin"))
     Assert.Null(Registry.ClassesRoot.OpenSubKey("CLSID\" & Guid & "\Control"))
     Assert.Null(Registry.CurrentUser.OpenSubKey(ExcelKey))
+
+    Assert.Equal(Cer.Success, r.Register(GetType(SampleAddin)))
+    Assert.NotNull(Registry.ClassesRoot.OpenSubKey("RegTests.SampleAddin\CLSID"))
+    r.UnRegister(GetType(SampleAddin))
   End Sub
 
   <Fact>
@@ -111,12 +115,13 @@ Public Class RegistrationTests
     Assert.Contains("Generators\{FAE04EC1-301F-11D3-BF4B-00C04F79EFBC}\RegTests.SampleAddin]", Script)
     Assert.Contains("[HKEY_CLASSES_ROOT\CLSID\" & Guid & "\Control]", Script)
     Assert.Contains("""FriendlyName""=""Sample add-in""", Script)
+    Assert.Contains("""Class""=""" & GetType(SampleAddin).FullName & """", Script)
     Assert.DoesNotMatch("\{[A-Za-z]+\}", Script)
 
     Assert.Equal(Cer.Success, r.UnRegister(GetType(SampleAddin)))
     Dim UnScript As String = IO.File.ReadAllText(r.UnRegistryEditorFile)
-    Assert.Contains("-[HKEY_CLASSES_ROOT\RegTests.SampleAddin]", UnScript)
-    Assert.Contains("-[HKEY_CURRENT_USER\" & ExcelKey & "]", UnScript)
-    Assert.Contains("-[HKEY_CLASSES_ROOT\CLSID\" & Guid & "\Control]", UnScript)
+    Assert.Contains("[-HKEY_CLASSES_ROOT\RegTests.SampleAddin]", UnScript)
+    Assert.Contains("[-HKEY_CURRENT_USER\" & ExcelKey & "]", UnScript)
+    Assert.Contains("[-HKEY_CLASSES_ROOT\CLSID\" & Guid & "\Control]", UnScript)
   End Sub
 End Class

@@ -14,7 +14,7 @@ Public Class VBAClipboard
         Try
             Dim tmpStr As String, tmpBoard As String
             tmpStr = Windows.Forms.Clipboard.GetText(TextDataFormat.Text)
-            tmpBoard = System.Text.Encoding.Unicode.GetString(System.Text.Encoding.ASCII.GetBytes(tmpStr))
+            tmpBoard = System.Text.Encoding.Unicode.GetString(System.Text.Encoding.Convert(System.Text.Encoding.ASCII, System.Text.Encoding.Unicode, System.Text.Encoding.ASCII.GetBytes(tmpStr)))
             ' Clearing first drops all other formats, so only the single format written next
             ' remains on the clipboard.
             Windows.Forms.Clipboard.Clear()
@@ -31,7 +31,7 @@ Public Class VBAClipboard
         Try
             Dim tmpStr As String, tmpBoard As String
             tmpBoard = Windows.Forms.Clipboard.GetText(TextDataFormat.UnicodeText)
-            tmpStr = System.Text.Encoding.ASCII.GetString(System.Text.Encoding.Unicode.GetBytes(tmpBoard))
+            tmpStr = System.Text.Encoding.ASCII.GetString(System.Text.Encoding.Convert(System.Text.Encoding.Unicode, System.Text.Encoding.ASCII, System.Text.Encoding.Unicode.GetBytes(tmpBoard)))
             Windows.Forms.Clipboard.Clear()
             Windows.Forms.Clipboard.SetText(tmpStr, TextDataFormat.Text)
         Catch ex As Exception

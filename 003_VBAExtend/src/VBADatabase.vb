@@ -77,9 +77,10 @@ Public Class VBADatabase
 
     Default Public Property [Setting](Key As String, Optional Section As String = "-", Optional DefaultValue As String = "") As String
         Get
+            Dim rst = Nothing
             Try
                 If dbFail() Then Return ""
-                Dim rst = OpenRecordset("Setting")
+                rst = OpenRecordset("Setting")
                 ' Doubling single quotes lets a key or section containing an apostrophe still
                 ' match.
                 rst.FindFirst("Section = '" & Replace(Section, "'", "''") _
@@ -92,6 +93,8 @@ Public Class VBADatabase
             Catch ex As Exception
                 If _ErrMsg.ErrMsg(ex) Then Stop
                 Return ""
+            Finally
+                If rst IsNot Nothing Then rst.Close()
             End Try
         End Get
 
@@ -104,9 +107,10 @@ Public Class VBADatabase
     'البحث فى بيبانات الاعدادات
     Public Function SettingGet(Key As String, Optional DefaultValue As String = "", Optional Section As String = "-") As String
         ' This matches the Setting property, but DefaultValue comes before Section here.
+        Dim rst = Nothing
         Try
             If dbFail() Then Return ""
-            Dim rst = OpenRecordset("Setting")
+            rst = OpenRecordset("Setting")
             rst.FindFirst("Section = '" & Replace(Section, "'", "''") _
                    & "' AND Key = '" & Replace(Key, "'", "''") & "'")
             If rst.NoMatch Then Return DefaultValue
@@ -115,6 +119,8 @@ Public Class VBADatabase
         Catch ex As Exception
             If _ErrMsg.ErrMsg(ex) Then Stop
             Return ""
+        Finally
+            If rst IsNot Nothing Then rst.Close()
         End Try
     End Function
     'تخزين البيانات
@@ -141,6 +147,7 @@ Public Class VBADatabase
                 rst.Fields("Key").Value = Key
                 rst.Fields("Value").Value = Value
                 rst.Update()
+                rst.Close()
             End If
         Catch ex As Exception
             If _ErrMsg.ErrMsg(ex) Then Stop
@@ -171,6 +178,7 @@ Public Class VBADatabase
                 If sRes <> "" Then sRes = sRes & vbCrLf
                 sRes = sRes & rst.Fields(Toy).Name
             Next
+            rst.Close()
             Return sRes
         Catch ex As Exception
             If _ErrMsg.ErrMsg(ex) Then Stop
@@ -242,6 +250,7 @@ Public Class VBADatabase
             fMOB.Filter = "*.mdb;*.accdb|*.mdb;*.accdb"
             Call fMOB.ShowDialog()
             Dim sFile As String = fMOB.FileName
+            fMOB.Dispose()
             ' Cancelling the dialog leaves FileName empty, so nothing is relinked.
             If Err.Number <> 0 Or sFile = "" Then
                 sFile = ""
@@ -283,7 +292,7 @@ Public Class VBADatabase
     'الحصول علي ما اذا كانت الاسمزويس جدول او تقرير
     Public Function IsTableOrQuery(sQuery As String) As String
         Try
-            If dbFail() Then Return False
+            If dbFail() Then Return ""
             Dim sRes = ""
             ' Tables are searched before queries, so "Table" wins for a name found in both.
             For Toy = 0 To _db.TableDefs.Count - 1

@@ -109,8 +109,9 @@ Public Class VBAFile
         )
         Try
             If IO.File.Exists(sPath) Then
-                ' IO.File.Move fails when the target exists, so the target is removed first.
-                Delete(sNewPath)
+                ' IO.File.Move fails when the target exists, so the target is removed first, unless
+                ' it is the source itself, e.g. when only the letter case changes.
+                If String.Compare(IO.Path.GetFullPath(sPath), IO.Path.GetFullPath(sNewPath), True) <> 0 Then Delete(sNewPath)
                 IO.File.Move(sPath, sNewPath)
             End If
         Catch ex As Exception

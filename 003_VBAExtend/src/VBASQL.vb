@@ -40,6 +40,8 @@ Public Class VBASQL
                 If Not Double.TryParse(sValue, NumberStyles.Float, CultureInfo.CurrentCulture, d) Then
                     Throw New ArgumentException("Value is not numeric.", "Value")
                 End If
+                ' SQL takes a decimal point whatever the culture, e.g. 12,5 in German gives 12.5.
+                sValue = d.ToString(CultureInfo.InvariantCulture)
             End If
             If SQL <> "" Then
                 SQL = SQL & " AND "
@@ -118,13 +120,13 @@ Public Class VBASQL
         ByRef nMonth As Integer, _
         ByRef nDay As Integer _
     )
-        ' Day 0 or less borrows a fixed 30 days before the month length is known; e.g. 2024/5/0
-        ' becomes 2024/4/30.
+        ' Day 0 or less borrows the length of the month before; e.g. 2024/5/0 becomes 2024/4/30
+        ' and 2024/1/0 becomes 2023/12/31.
         Try
             ' 日を修正
             If nDay < 1 Then
                 nMonth = nMonth - 1
-                nDay = nDay + 30
+                nDay = nDay + Date.DaysInMonth(nYear + If(nMonth < 1, -1, 0), (nMonth + 11) Mod 12 + 1)
             End If
 
             ' 月を修正

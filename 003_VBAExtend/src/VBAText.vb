@@ -165,6 +165,7 @@ Public Class VBAText
                 xTextBox, _
                 nHeight)
             grs.ReleaseHdc()
+            grs.Dispose()
 
             ' 結果との差
             Return xTextBox.Bottom - xTextBox.Top

@@ -60,10 +60,11 @@ Module _ErrMsg
     ''' when the name is blank. Any failure inside is swallowed and never reaches the caller.
     ''' </summary>
     Public Sub ErrMsg(ByVal sMsg As String, Optional ByVal bShow As Boolean = False, Optional ByVal LogFileName As String = "", Optional ByVal LogOnce As Boolean = False)
+        ' The statics here live for the whole process, so a message that was already logged is
+        ' skipped on every later call.
+        Static lstErr As New List(Of String)
+        Dim FileTo As Integer
         Try
-            ' These statics live for the whole process, so a message that was already logged is
-            ' skipped on every later call.
-            Static lstErr As New List(Of String)
             Static sLogFileName As String
             LogFileName = Trim(LogFileName)
 
@@ -77,7 +78,7 @@ Module _ErrMsg
                 End If
             End If
             Dim sFileName As String = ""
-            Dim FileTo As Integer = FreeFile()
+            FileTo = FreeFile()
             If Not IO.Directory.Exists("C:\Temp") Then MkDir("C:\Temp")
             If LogFileName <> "" Then
                 sFileName = "C:\Temp\" & LogFileName & ".txt"
@@ -88,14 +89,16 @@ Module _ErrMsg
             If String.IsNullOrEmpty(sLogFileName) Then sLogFileName = sFileName
 
             ' The size cap is checked only when the log name changes. The previous file is deleted
-            ' if it is over 102,400 bytes (1024 * 100).
+            ' if it is over 102,400 bytes (1024 * 100), and otherwise gets a date stamp.
             If sLogFileName <> sFileName Then
                 If IO.File.Exists(sLogFileName) Then
                     If FileLen(sLogFileName) > (1024 * 100) Then Kill(sLogFileName)
                 End If
-                FileOpen(FileTo, sLogFileName, OpenMode.Append, OpenAccess.Write)
-                Print(FileTo, vbCrLf & vbCrLf & "Date: " & Now.ToString("yyyy/MM/dd HH:mm:ss") & vbCrLf)
-                FileClose(FileTo)
+                If IO.File.Exists(sLogFileName) Then
+                    FileOpen(FileTo, sLogFileName, OpenMode.Append, OpenAccess.Write)
+                    Print(FileTo, vbCrLf & vbCrLf & "Date: " & Now.ToString("yyyy/MM/dd HH:mm:ss") & vbCrLf)
+                    FileClose(FileTo)
+                End If
                 sLogFileName = sFileName
             End If
             FileTo = FreeFile()
@@ -115,6 +118,9 @@ Module _ErrMsg
                 MsgBox(sMsg)
             End If
         Catch ex As Exception
+            ' The file is closed, and the message is forgotten so that a later call logs it again.
+            lstErr.Remove(sMsg)
+            FileClose(FileTo)
             If DebugInVisualStudio() Then
                 Stop
             End If

@@ -30,6 +30,13 @@ Public Class FormatterTests
   End Sub
 
   <Fact>
+  Public Sub ProceduresWithoutCodeOrWithLineNumberJumpsGetNoHandler()
+    Dim Text As String = Format(NewModule("Sub Empty()", "End Sub", "", "Sub Numbered()", "On Error GoTo 100", "x = 1", "Exit Sub", "100 MsgBox ""Failed""", "End Sub"))
+    Assert.Contains("Sub Empty()" & vbCrLf & "End Sub", Text)
+    Assert.DoesNotContain("100:", Text)
+  End Sub
+
+  <Fact>
   Public Sub OpenRecordsetCallsAreRewrittenUnlessTheyGiveAnOption()
     Dim Text As String = Format(NewModule("Sub Load(db As Object)", "Set rs = NP.OpenRecordset(db, ""SELECT 1"")", "Set rt = db.OpenRecordset(""T"", dbOpenSnapshot)", "End Sub"))
     Assert.Contains("11      Set rs = db.OpenRecordset(""SELECT 1"", dbOpenDynaset)", Text)

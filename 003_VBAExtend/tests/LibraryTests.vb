@@ -52,6 +52,10 @@ Public Class LibraryTests
     Dim Board As New VBAClipboard
     Board.SetText("hello")
     Assert.Equal("hello", Board.GetText())
+    Board.Ascii2Unicode()
+    Assert.Equal("hello", Board.GetText(VBATextDataFormat.UnicodeText))
+    Board.Unicode2Ascii()
+    Assert.Equal("hello", Board.GetText())
     Board.Clear()
     Assert.Equal("", Board.GetText())
   End Sub
@@ -90,6 +94,8 @@ Public Class LibraryTests
     Assert.Equal("data", IO.File.ReadAllText(Target))
     Files.Create(Source)
     Assert.Equal("", IO.File.ReadAllText(Source))
+    Files.Move(Target, Target)
+    Assert.Equal("data", IO.File.ReadAllText(Target))
     Files.Move(Source, Target)
     Assert.False(Files.Exists(Source))
     Assert.Equal("", IO.File.ReadAllText(Target))
@@ -126,7 +132,7 @@ Public Class LibraryTests
 
   <Theory>
   <InlineData(2024, 5, 0, 2024, 4, 30)>
-  <InlineData(2024, 1, 0, 2023, 12, 30)>
+  <InlineData(2024, 1, 0, 2023, 12, 31)>
   <InlineData(2024, 2, 30, 2024, 3, 1)>
   <InlineData(2023, 2, 29, 2023, 3, 1)>
   <InlineData(2024, 12, 32, 2025, 1, 1)>

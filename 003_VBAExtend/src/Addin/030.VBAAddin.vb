@@ -213,8 +213,8 @@ Namespace Addin
 
                 Dim ActiveCodeGroup As Group = ProcedureMatch.Groups("ActiveCode")
                 Dim CodeGroup As Group = ProcedureMatch.Groups("Code")
-                If CodeGroup Is Nothing OrElse String.IsNullOrEmpty(CodeGroup.Value) Then Return ProcedureMatch.Groups("Pre").Value
-                If ActiveCodeGroup Is Nothing OrElse String.IsNullOrEmpty(ActiveCodeGroup.Value) Then Return ProcedureMatch.Groups("Pre").Value
+                If CodeGroup Is Nothing OrElse String.IsNullOrEmpty(CodeGroup.Value) Then Return ProcedureText
+                If ActiveCodeGroup Is Nothing OrElse String.IsNullOrEmpty(ActiveCodeGroup.Value) Then Return ProcedureText
 
                 Dim ExitProcedure As String = "Exit " & ProcedureMatch.Groups("Type").Value
                 Dim ProcedureName As String = ProcedureMatch.Groups("Name").Value
@@ -428,8 +428,9 @@ Namespace Addin
 
 
                 ' The test looks for the label text anywhere in the procedure. Without it, the
-                ' standard exit, label, Print, Assert and MsgBox block goes after the last line.
-                If Not ProcedureText.Contains(ErrorHandlerLabel & ":") Then Codes(UBound(Codes)) &= vbCrLf & ErrCodeLines
+                ' standard exit, label, Print, Assert and MsgBox block goes after the last line,
+                ' unless the procedure has its own On Error GoTo or GoTo line number.
+                If AddErrorHandler AndAlso Not ProcedureText.Contains(ErrorHandlerLabel & ":") Then Codes(UBound(Codes)) &= vbCrLf & ErrCodeLines
 
                 Dim EHLineNumber As Integer = UBound(Codes)
                 ' Handler label lines carry no indent, so an exact match finds the last one. The
@@ -443,13 +444,13 @@ Namespace Addin
                 Dim NewCodes As String = Join(Codes, vbCrLf)
 
                 ' With the label on its own line, missing Print, Assert and MsgBox lines are added
-                ' right after it. On Error GoTo goes first unless On Error GoTo label or On Error
-                ' Resume Next is already present.
+                ' right after it. On Error GoTo goes first unless the procedure has its own On Error
+                ' GoTo or GoTo line number, or On Error Resume Next.
                 If NewCodes.Contains(vbCrLf & ErrorHandlerLabel & ":") Then
                     If Not NewCodes.Contains(InForm.Trim) Then Codes(EHLineNumber) &= vbCrLf & InForm
                     If Not NewCodes.Contains("Debug.Assert False") Then Codes(EHLineNumber) &= vbCrLf & Space(8) & "Debug.Assert False"
                     If Not NewCodes.Contains(ActiveMsg.Trim) Then Codes(EHLineNumber) &= vbCrLf & ActiveMsg
-                    If Not NewCodes.Contains(OnErrStatement) AndAlso Not NewCodes.Contains("On Error Resume Next") Then Codes(0) = PreSpaces(2) & OnErrStatement & vbCrLf & Codes(0)
+                    If AddErrorHandler AndAlso Not NewCodes.Contains(OnErrStatement) AndAlso Not NewCodes.Contains("On Error Resume Next") Then Codes(0) = PreSpaces(2) & OnErrStatement & vbCrLf & Codes(0)
                 End If
 
 
@@ -537,9 +538,9 @@ Namespace Addin
 
             Try
                 Dim CodePane As CodePane = Nothing
-                ' With Application set, an active code pane is required even when a module is
-                ' passed in. The passed module, not the pane's, is then the one processed.
-                If Application IsNot Nothing Then
+                ' A module passed in is processed through its own pane; otherwise the active code
+                ' pane is required.
+                If Application IsNot Nothing AndAlso CodeModule Is Nothing Then
                     CodePane = Application.ActiveCodePane
                 ElseIf CodeModule IsNot Nothing Then
                     CodePane = CodeModule.CodePane

@@ -47,7 +47,7 @@ Public Class VSAddin
       Dim Result As MsgBoxResult = MsgBox("Please backup your code 1st. Undo is NOT suported", MsgBoxStyle.OkCancel)
       If Result <> MsgBoxResult.Ok Then Exit Sub
 
-      AddErrMsgModule() 'Add _ErrMsg.vb to the active project, if it does not exist there.
+      AddErrMsgModule(_Application.ActiveWindow.Project) 'Add _ErrMsg.vb to the active project, if it does not exist there.
 
       For Each pi As EnvDTE.ProjectItem In _Application.ActiveWindow.Project.ProjectItems
         AddTryCatch(pi)
@@ -57,12 +57,17 @@ Public Class VSAddin
     End Try
   End Sub
 
-  Public Sub AddErrMsgModule()
+  ''' <summary>
+  ''' Without a project, the active document's project gets the module. A failed copy throws, so
+  ''' that no code calling the missing ErrMsg is inserted.
+  ''' </summary>
+  Public Sub AddErrMsgModule(Optional ByVal Project As EnvDTE.Project = Nothing)
     If _Application Is Nothing Then Exit Sub
-    If _Application.ActiveDocument Is Nothing Then Exit Sub
-    If _Application.ActiveDocument.ProjectItem Is Nothing Then Exit Sub
-
-    Dim Project As EnvDTE.Project = _Application.ActiveDocument.ProjectItem.ContainingProject
+    If Project Is Nothing Then
+      If _Application.ActiveDocument Is Nothing Then Exit Sub
+      If _Application.ActiveDocument.ProjectItem Is Nothing Then Exit Sub
+      Project = _Application.ActiveDocument.ProjectItem.ContainingProject
+    End If
 
     Dim IsError As Boolean
     For Each pi As EnvDTE.ProjectItem In Project.ProjectItems
@@ -75,6 +80,7 @@ Public Class VSAddin
       Try
         Project.ProjectItems.AddFromFileCopy(IO.Path.GetDirectoryName(Me.GetType().Assembly.Location) + "\_ErrMsg.vb")
       Catch
+        Throw
       End Try
     End If
     Project = Nothing

@@ -61,10 +61,11 @@ Module _ErrMsg
     ''' 记录错误到文件，ll---LogToFile. LogNameFile=LogFileName
     ''' </summary>
     Public Sub ErrMsg(ByVal sMsg As String, Optional ByVal bShow As Boolean = False, Optional ByVal LogFileName As String = "", Optional ByVal LogOnce As Boolean = False)
+        ' Kept for the process lifetime, so each deduplicated message is written once per
+        ' session.
+        Static llLogListLogs As New List(Of String)
+        Dim nff As Integer
         Try
-            ' Kept for the process lifetime, so each deduplicated message is written once per
-            ' session.
-            Static llLogListLogs As New List(Of String)
 
             ' A blank or all-space name falls back to C:\Temp\Errors.txt; "Build" gives
             ' C:\Temp\Build.txt.
@@ -76,7 +77,7 @@ Module _ErrMsg
                 llLogListLogs.Add(sMsg)
             End If
             Dim sFullFileName As String = ""
-            Dim nff As Integer = FreeFile()
+            nff = FreeFile()
 
             If System.IO.Directory.Exists("C:\Temp") = False Then
                 MkDir("C:\Temp")
@@ -97,16 +98,18 @@ Module _ErrMsg
             End If
 
             ' When the target file changes, the previous file is deleted once it exceeds 102,400
-            ' bytes and then gets a date line before logging moves on.
+            ' bytes, or else gets a date line before logging moves on.
             If sLogFileName <> sFullFileName Then
                 If System.IO.File.Exists(sLogFileName) Then
                     If FileLen(sLogFileName) > 100L * 1024L Then
                         Kill(sLogFileName)
                     End If
                 End If
-                FileOpen(nff, sLogFileName, OpenMode.Append, OpenAccess.Write)
-                Print(nff, vbCrLf & vbCrLf & "Date: " & Now.ToString("yyyy/MM/dd HH:mm:ss") & vbCrLf)
-                FileClose(nff)
+                If System.IO.File.Exists(sLogFileName) Then
+                    FileOpen(nff, sLogFileName, OpenMode.Append, OpenAccess.Write)
+                    Print(nff, vbCrLf & vbCrLf & "Date: " & Now.ToString("yyyy/MM/dd HH:mm:ss") & vbCrLf)
+                    FileClose(nff)
+                End If
 
                 sLogFileName = sFullFileName
             End If
@@ -132,7 +135,10 @@ Module _ErrMsg
         Catch ex As Exception
 
             ' Calls DebugInVisualStudio rather than ErrMsg(ex), so a failure here cannot recurse
-            ' back into logging.
+            ' back into logging. The file is closed, and the message is forgotten so that a later
+            ' call logs it again.
+            llLogListLogs.Remove(sMsg)
+            FileClose(nff)
             If DebugInVisualStudio() Then System.Diagnostics.Debugger.Break() '由于此语句必须执行，所以要判断对于当前对话框而不是Continue on err才执行.
         End Try
 

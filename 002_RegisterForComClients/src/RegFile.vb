@@ -140,7 +140,6 @@ Public Class RegFile
    With Replacer
     .Append(My.Resources.RegType)
     .Replace("{ProgId}", _RegistrationServices.GetProgIdForType(vType))
-    .Replace("{FullClassName}", vType.FullName)
     .Replace("{Guid}", TypeProperties.ClassGuid(vType))
     .Replace("{AssemblyFullName}", TypeProperties.AssemblyFileName(vType))
     .Replace("{Version}", vType.Assembly.GetName.Version.ToString)

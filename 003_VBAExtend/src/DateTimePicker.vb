@@ -11,7 +11,7 @@ Imports System.ComponentModel
     ''' </summary>
     <System.Runtime.InteropServices.ComRegisterFunction()> _
     Public Shared Sub Register(t As Type)
-        Call RegisterForComClients.RegCommndLine._Register(t, 1)
+        Call RegisterForComClients.RegCommndLine._Register(t, RegisterForComClients.Extender.ActiveXControl)
     End Sub
 
     ''' <summary>

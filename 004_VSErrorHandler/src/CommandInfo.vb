@@ -62,13 +62,11 @@ Public Class CommandInfo
     Public ReadOnly Property MSOButton As Boolean
         Get
             Try
-                Dim x1 As Integer
                 If Me.Bitmap IsNot Nothing AndAlso IsNumeric(Me.Bitmap) = False Then
-                    x1 = 0
+                    Return False
                 Else
-                    x1 = 1
+                    Return True
                 End If
-                Return CBool(x1)
             Catch ex As Exception
                 If ErrMsg(ex) Then System.Diagnostics.Debugger.Break() '由于此语句必须执行，所以要判断对于当前对话框而不是Continue on err才执行。
                 Return False

@@ -69,19 +69,15 @@ Public Class VSAddin
       Project = _Application.ActiveDocument.ProjectItem.ContainingProject
     End If
 
-    Dim IsError As Boolean
+    Dim HasErrMsgModule As Boolean
     For Each pi As EnvDTE.ProjectItem In Project.ProjectItems
       If pi.Name = "_ErrMsg.vb" Then
-        IsError = True
+        HasErrMsgModule = True
         Exit For
       End If
     Next
-    If Not IsError Then
-      Try
-        Project.ProjectItems.AddFromFileCopy(IO.Path.GetDirectoryName(Me.GetType().Assembly.Location) + "\_ErrMsg.vb")
-      Catch
-        Throw
-      End Try
+    If Not HasErrMsgModule Then
+      Project.ProjectItems.AddFromFileCopy(IO.Path.GetDirectoryName(Me.GetType().Assembly.Location) + "\_ErrMsg.vb")
     End If
     Project = Nothing
   End Sub

@@ -92,21 +92,20 @@ Public Class VBAText
             ByVal nToCodePage As Integer _
         ) As String
         Try
-            Dim sEncoding As Text.Encoding
-            Dim sToEncoding As Text.Encoding
+            Dim FromEncoding As Text.Encoding
+            Dim ToEncoding As Text.Encoding
             ' Nothing from an unknown code page makes the conversion throw, so the caller gets
             ' "#Error#".
-            sEncoding = GetEncoding(nFormCodePage)
-            sToEncoding = GetEncoding(nToCodePage)
+            FromEncoding = GetEncoding(nFormCodePage)
+            ToEncoding = GetEncoding(nToCodePage)
             ' The text is encoded with the source encoding, converted, then decoded with the
             ' target; characters either one cannot hold are replaced by a fallback character.
             Dim bytes As Byte() = Text.Encoding.Convert( _
-                sEncoding, _
-                sToEncoding, _
-                sEncoding.GetBytes(sText))
+                FromEncoding, _
+                ToEncoding, _
+                FromEncoding.GetBytes(sText))
             '文字列に戻す
-            Dim myStr As String = sToEncoding.GetString(bytes)
-            Return myStr
+            Return ToEncoding.GetString(bytes)
         Catch ex As Exception
             If ErrMsg(ex) Then Stop
             Return "#Error#"
@@ -122,7 +121,7 @@ Public Class VBAText
         ' Static keeps one PictureBox for every call; it only supplies a device context to measure
         ' with.
         Static s As PictureBox = New PictureBox
-        Dim nHeight As Integer
+        Dim nFormat As Integer
         Dim grs As Graphics
         Dim xTextBox As Rectangle
         Try
@@ -137,25 +136,25 @@ Public Class VBAText
             End If
 
             ' 文字位置企画
-            nHeight = DrawTextFormatFlags.DT_WORDBREAK
-            nHeight = nHeight Or DrawTextFormatFlags.DT_WORD_ELLIPSIS
+            nFormat = DrawTextFormatFlags.DT_WORDBREAK
+            nFormat = nFormat Or DrawTextFormatFlags.DT_WORD_ELLIPSIS
             ' DT_CALCRECT makes DrawText measure without drawing, moving the rectangle's bottom
             ' down to fit the wrapped text.
-            nHeight = nHeight Or DrawTextFormatFlags.DT_CALCRECT
+            nFormat = nFormat Or DrawTextFormatFlags.DT_CALCRECT
 
             ' 単一行は無し
-            nHeight = nHeight And Not DrawTextFormatFlags.DT_SINGLELINE
+            nFormat = nFormat And Not DrawTextFormatFlags.DT_SINGLELINE
 
             ' RTL defaults to True, so callers get right-aligned, right-to-left measuring unless
             ' they pass False. DT_TOP is zero, so the other branch only clears DT_RTLREADING.
             If RTL Then
                 ' 右つめ
-                nHeight = nHeight Or DrawTextFormatFlags.DT_RIGHT
-                nHeight = nHeight Or DrawTextFormatFlags.DT_RTLREADING
+                nFormat = nFormat Or DrawTextFormatFlags.DT_RIGHT
+                nFormat = nFormat Or DrawTextFormatFlags.DT_RTLREADING
             Else
                 ' 左つめ
-                nHeight = nHeight Or DrawTextFormatFlags.DT_TOP
-                nHeight = nHeight And Not DrawTextFormatFlags.DT_RTLREADING
+                nFormat = nFormat Or DrawTextFormatFlags.DT_TOP
+                nFormat = nFormat And Not DrawTextFormatFlags.DT_RTLREADING
             End If
 
             ' 項目の太字のフォントの高さを獲得
@@ -163,7 +162,7 @@ Public Class VBAText
                 grs.GetHdc(), _
                 sText & vbNullChar, -1, _
                 xTextBox, _
-                nHeight)
+                nFormat)
             grs.ReleaseHdc()
             grs.Dispose()
 

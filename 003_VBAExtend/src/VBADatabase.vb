@@ -174,9 +174,9 @@ Public Class VBADatabase
             Dim sRes = ""
             ' Field names are joined with CRLF and there is no trailing separator, for example
             ' "ID" & vbCrLf & "Name".
-            For Toy = 0 To rst.Fields.Count - 1
+            For i = 0 To rst.Fields.Count - 1
                 If sRes <> "" Then sRes = sRes & vbCrLf
-                sRes = sRes & rst.Fields(Toy).Name
+                sRes = sRes & rst.Fields(i).Name
             Next
             rst.Close()
             Return sRes
@@ -246,11 +246,11 @@ Public Class VBADatabase
     Public Sub RefreshLinkChooseDB(Optional sPwd As String = "0")
         Try
             If dbFail() Then Exit Sub
-            Dim fMOB = New OpenFileDialog()
-            fMOB.Filter = "*.mdb;*.accdb|*.mdb;*.accdb"
-            Call fMOB.ShowDialog()
-            Dim sFile As String = fMOB.FileName
-            fMOB.Dispose()
+            Dim DialogOpen = New OpenFileDialog()
+            DialogOpen.Filter = "*.mdb;*.accdb|*.mdb;*.accdb"
+            Call DialogOpen.ShowDialog()
+            Dim sFile As String = DialogOpen.FileName
+            DialogOpen.Dispose()
             ' Cancelling the dialog leaves FileName empty, so nothing is relinked.
             If Err.Number <> 0 Or sFile = "" Then
                 sFile = ""
@@ -271,15 +271,15 @@ Public Class VBADatabase
     Public Function IsField(sQuery As String, sField As String) As Boolean
         Try
             If dbFail() Then Return False
-            Dim sTT = IsTableOrQuery(sQuery)
-            If sTT = "" Then Return False
-            If sTT = "Table" Then
-                For Toy = 0 To _db.TableDefs(sQuery).Fields.Count - 1
-                    If _db.TableDefs(sQuery).Fields(Toy).Name = sField Then Return True
+            Dim sTableOrQuery = IsTableOrQuery(sQuery)
+            If sTableOrQuery = "" Then Return False
+            If sTableOrQuery = "Table" Then
+                For i = 0 To _db.TableDefs(sQuery).Fields.Count - 1
+                    If _db.TableDefs(sQuery).Fields(i).Name = sField Then Return True
                 Next
-            ElseIf sTT = "Query" Then
-                For Toy = 0 To _db.QueryDefs(sQuery).Fields.Count - 1
-                    If _db.QueryDefs(sQuery).Fields(Toy).Name = sField Then Return True
+            ElseIf sTableOrQuery = "Query" Then
+                For i = 0 To _db.QueryDefs(sQuery).Fields.Count - 1
+                    If _db.QueryDefs(sQuery).Fields(i).Name = sField Then Return True
                 Next
             End If
             Return False
@@ -295,15 +295,15 @@ Public Class VBADatabase
             If dbFail() Then Return ""
             Dim sRes = ""
             ' Tables are searched before queries, so "Table" wins for a name found in both.
-            For Toy = 0 To _db.TableDefs.Count - 1
-                If _db.TableDefs(Toy).Name = sQuery Then
+            For i = 0 To _db.TableDefs.Count - 1
+                If _db.TableDefs(i).Name = sQuery Then
                     sRes = "Table"
                     Exit For
                 End If
             Next
             If sRes = "" Then
-                For Toy = 0 To _db.QueryDefs.Count - 1
-                    If _db.QueryDefs(Toy).Name = sQuery Then
+                For i = 0 To _db.QueryDefs.Count - 1
+                    If _db.QueryDefs(i).Name = sQuery Then
                         sRes = "Query"
                         Exit For
                     End If

@@ -165,12 +165,12 @@ Public Class RegEntery
         Try
             DeleteKey(HKEY.HKEY_CLASSES_ROOT, _RegistrationServices.GetProgIdForType(vType))
             Dim KeyPath As String
-            Dim dummy As HKEY
-            KeyPath = ActiveXControlPath(vType, dummy)
-            DeleteKey(dummy, KeyPath)
+            Dim target As HKEY
+            KeyPath = ActiveXControlPath(vType, target)
+            DeleteKey(target, KeyPath)
             For Each Guid As String In CustomToolsGuids.Values
-                KeyPath = CustomToolPath(Guid, vType.FullName, dummy)
-                DeleteKey(dummy, KeyPath)
+                KeyPath = CustomToolPath(Guid, vType.FullName, target)
+                DeleteKey(target, KeyPath)
             Next
             Dim ValuesAsVariant As Array = [Enum].GetValues(GetType(Extender))
             For Each value As Extender In ValuesAsVariant
@@ -178,8 +178,8 @@ Public Class RegEntery
                 ' Add-in extenders are recognised by "Addin" in their enum name, so a new add-in
                 ' member needs that text in its name to be removed here.
                 If strName.Contains("Addin") Then
-                    KeyPath = AddinPath(vType, value, dummy)
-                    DeleteKey(dummy, KeyPath)
+                    KeyPath = AddinPath(vType, value, target)
+                    DeleteKey(target, KeyPath)
                 End If
             Next
             Return Cer.Success

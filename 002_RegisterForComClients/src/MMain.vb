@@ -49,7 +49,6 @@ Module MMain
                         .Filter = "*.DLL|*.DLL"
                         Dim DlgResult As DialogResult = .ShowDialog
                         If DlgResult = Windows.Forms.DialogResult.OK Then
-                            Dim sFileName As String = .FileName
                             DLLs = .FileNames
                         End If
                     End With

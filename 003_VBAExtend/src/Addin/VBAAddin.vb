@@ -54,9 +54,9 @@ Namespace Addin
             ' Negative tab counts clamp to 0.
             If CurrentPreCodeTabs < 0 Then CurrentPreCodeTabs = 0
             If CurrentLineNumber > 0 Then
-                Dim s2 As String
-                s2 = Trim(CurrentLineNumber)
-                Return s2 & Space(4 * CurrentPreCodeTabs - Len(s2))
+                Dim sLineNumber As String
+                sLineNumber = Trim(CurrentLineNumber)
+                Return sLineNumber & Space(4 * CurrentPreCodeTabs - Len(sLineNumber))
             Else
                 Return Space(CurrentPreCodeTabs * 4)
             End If
